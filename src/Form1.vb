@@ -308,7 +308,7 @@ Public Class Form1
                         Mid(callbuffer, spacePos)
                     '開始位置を求める
                     hostname = _
-                        Trim(Mid(callbuffer, pos, _
+                        Trim(Mid(callbuffer, pos + 1, _
                             spacePos - pos - 1))
                 End If
 
