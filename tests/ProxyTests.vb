@@ -17,7 +17,7 @@ Public Class ProxyTests
         Return Encoding.ASCII.GetBytes(head & vbCrLf & vbCrLf).Concat(body).ToArray()
     End Function
 
-    ''' <summary>Sends a GET for fileName through the proxy to a server that answers with reply.</summary>
+    ''' <summary>Sends a GET for fileName through the proxy to a server that answers with serverReply.</summary>
     Private Function GetThrough(ByVal fileName As String, ByVal serverReply As Byte()) As Byte()
         Dim server As New WebServer(serverReply)
         Return proxy.Browse(Encoding.ASCII.GetBytes( _
