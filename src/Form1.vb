@@ -377,7 +377,10 @@ Public Class Form1
     ''' <param name="SocketHandler"></param>
     ''' <remarks></remarks>
     Private Sub AppCallbackSend(ByVal SocketHandler As System.Net.Sockets.Socket)
-        SocketHandler.Shutdown(SocketShutdown.Both)
+        Try
+            SocketHandler.Shutdown(SocketShutdown.Both)
+        Catch
+        End Try
         SocketHandler.Close()
     End Sub
 
@@ -449,6 +452,9 @@ Public Class Form1
             If Not _TimeOutCheckType = "NoCheck" Then
                 TimeSet(handle)
             End If
+        Else
+            ' 切断または受信エラー
+            _DisconnectionUser(handle)
         End If
     End Sub
 
@@ -531,7 +537,10 @@ Public Class Form1
 
         AppDisconnectionUser(SocketHandler)
 
-        SocketHandler.Shutdown(SocketShutdown.Both)
+        Try
+            SocketHandler.Shutdown(SocketShutdown.Both)
+        Catch
+        End Try
         SocketHandler.Close()
     End Sub
 
@@ -622,7 +631,11 @@ Public Class Form1
     ''' ここではsendが終了したときに呼び出される。</remarks>
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
         ' 送信したバイト数
-        Dim bytes As Integer = ar.AsyncState.EndSend(ar)
+        Dim bytes As Integer
+        Try
+            bytes = ar.AsyncState.EndSend(ar)
+        Catch
+        End Try
         ' タイムアウト関連
         If Not _TimeOutCheckType = "NoCheck" Then
             TimeSet(ar.AsyncState)

@@ -38,7 +38,10 @@ Module Module1
     End Sub
 
     Private Sub _Close(ByRef state As StateObject)
-        state.stateclient.workSocket.Shutdown(SocketShutdown.Both)
+        Try
+            state.stateclient.workSocket.Shutdown(SocketShutdown.Both)
+        Catch
+        End Try
         state.stateclient.workSocket.Close()
     End Sub
 
@@ -67,8 +70,9 @@ Module Module1
             'End the Connection
             SocketHandler.EndConnect(ar)
         Catch ex As Exception
-            ' On connect failure nothing is sent to the browser.
+            ' On connect failure the browser gets the empty reply and is closed.
             SocketHandler.Close()
+            Form1.SendToWebbrowser(state)
             Exit Sub
         End Try
 
@@ -98,7 +102,11 @@ Module Module1
 
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
         ' AsyncState is the socket passed by _Send, called late-bound.
-        Dim bytesSend As Integer = ar.AsyncState.EndSend(ar)
+        Dim bytesSend As Integer
+        Try
+            bytesSend = ar.AsyncState.EndSend(ar)
+        Catch
+        End Try
         AppCallbackSend(ar.AsyncState)
     End Sub
 End Module

@@ -41,6 +41,16 @@ Public Class ProxyTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AClientThatLeavesBeforeItsRequestEndsIsClosed()
+        Using client As New TcpClient(proxy.Address, proxy.Port)
+            client.ReceiveTimeout = 15000
+            client.GetStream().Write(Encoding.ASCII.GetBytes("GET http://"), 0, 11)
+            client.Client.Shutdown(SocketShutdown.Send)
+            Assert.Equal(0, client.GetStream().Read(New Byte(0) {}, 0, 1))
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("GET", "")>
     <InlineData("POST", "a=1&b=2")>
@@ -111,6 +121,15 @@ Public Class ProxyTests
         Dim message As String = Assert.ThrowsAny(Of SocketException)(Function() Dns.GetHostEntry("nosuch.invalid")).Message
         Assert.Equal("HTTP/1.0 " & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "<html><body>" & message & "</body></html>", _
             proxy.Browse("GET http://nosuch.invalid/a.html HTTP/1.0" & vbCrLf & vbCrLf))
+    End Sub
+
+    <Fact>
+    Public Sub ARefusedConnectionClosesTheBrowser()
+        Dim closed As New TcpListener(IPAddress.Loopback, 0)
+        closed.Start()
+        Dim port As Integer = CType(closed.LocalEndpoint, IPEndPoint).Port
+        closed.Stop()
+        Assert.Empty(proxy.Browse(Encoding.ASCII.GetBytes("GET http://localhost:" & port & "/a.html HTTP/1.0" & vbCrLf & vbCrLf)))
     End Sub
 
     <Fact>
