@@ -566,6 +566,7 @@ Public Class Form1
         ' 接続クライアントリストを初期化
         ClientAccesses = New ArrayList
         ' ローカルポートをListen
+        SocketListener = New Socket(ipAddress.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
         SocketListener.Bind(localEP)
         SocketListener.Listen(100)
         ' クライアントの接続を非同期に受け付ける
@@ -705,7 +706,7 @@ Public Class Form1
 
 #Region "変数"
     ' 自身のソケット
-    Private SocketListener As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+    Private SocketListener As Socket
     ' 接続クライアントのソケットハンドルリスト
     Private ClientAccesses As ArrayList
     '最後のアクセス時間

@@ -47,10 +47,10 @@ Module Module1
 
     Private Sub ConnectToServer(ByRef state As StateObject)
         Dim entry As IPHostEntry = Dns.GetHostEntry(_ServerAddress)
-        ' Only the first resolved address is tried, and the socket below is IPv4.
+        ' Only the first resolved address is tried, with a socket of its family.
         Dim ipAddress As IPAddress = entry.AddressList(0)
         Dim EndPoint As New IPEndPoint(ipAddress, _PortNumber)
-        Dim SocketHandler As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Dim SocketHandler As Socket = New Socket(ipAddress.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
         state.stateclient.workSocket = SocketHandler
 
         SocketHandler.BeginConnect(EndPoint, AddressOf CallbackConnectToServer, state)
