@@ -616,7 +616,7 @@ Public Class Form1
     ''' <remarks></remarks>
     Private Sub RemoveUser(ByVal uIndex As Integer)
         Dim cnt As Integer
-        For cnt = uIndex + 1 To ClientAccesses.Count - 1
+        For cnt = uIndex To ClientAccesses.Count - 2
             Time_ClientAccesses(cnt) = Time_ClientAccesses(cnt + 1)
         Next cnt
 
@@ -648,7 +648,7 @@ Public Class Form1
         Dim cnt As Integer
         For cnt = 0 To ClientAccesses.Count - 1
             If CType(ClientAccesses(cnt), Socket) Is SocketHandler Then
-                Time_ClientAccesses(cnt + 1) = Now
+                Time_ClientAccesses(cnt) = Now
                 Exit For
             End If
         Next cnt
