@@ -32,7 +32,7 @@ Public Class Form1
             filetype = "dummy.html"
         End If
         'ファイルタイプを抽出
-        filetype = LCase(Mid(filetype, InStr(filetype, ".") + 1))
+        filetype = LCase(Mid(filetype, InStrRev(Split(filetype, "?")(0), ".") + 1))
         '"？"のパラメーターを取り除く
         pos = InStr(filetype, "?")
         If pos > 0 Then
@@ -46,9 +46,9 @@ Public Class Form1
         state.stateclient.filetype = filetype
         'ドメイン名
         Dim domain As String
-        domain = LCase(Mid(hostname, InStr(hostname, ".") + 1))
-        'ドメイン名をチェック
-        If domain = "xxx.com" Then
+        domain = LCase(hostname)
+        'ドメイン名をチェック（サブドメインも含む）
+        If domain = "xxx.com" Or domain Like "*.xxx.com" Then
             lret = "このドメインのWebページは閲覧することはできません。"
         End If
         Return lret
@@ -110,7 +110,7 @@ Public Class Form1
 
             '禁止文字列が含まれている場合
             If pos > 0 Then
-                lret = System.Text.Encoding.Default.GetBytes("不適切な文字列があるため、プロキシサーバーがページの表示をキャンセルしました")
+                lret = System.Text.Encoding.Default.GetBytes("HTTP/1.1 403 Forbidden" & vbCrLf & vbCrLf & "不適切な文字列があるため、プロキシサーバーがページの表示をキャンセルしました")
             Else
                 ' ここに置き換えたい文字列と新しい文字列
                 Dim newstring2 As String = "置き換えたい文字列"
@@ -121,6 +121,12 @@ Public Class Form1
                 If pos > 0 Then
                     pos = InStr(pos, body, ">")
                     body = Mid(body, 1, pos) & "ここに広告を挿入できます<br>" & Mid(body, pos + 1)
+                End If
+                'ヘッダーのContent-Lengthを書き換えた本文の長さに合わせる
+                pos = InStr(LCase(body), vbCrLf & "content-length:")
+                pos2 = InStr(body, vbCrLf & vbCrLf)
+                If pos > 0 And pos < pos2 Then
+                    body = Mid(body, 1, pos + 16) & " " & encoder.GetByteCount(Mid(body, pos2 + 4)) & Mid(body, InStr(pos + 2, body, vbCrLf))
                 End If
 
                 lret = encoder.GetBytes(body)
@@ -343,7 +349,7 @@ Public Class Form1
 
                     ' 失敗した時の処理
                     byteData = System.Text.Encoding.Default.GetBytes( _
-                    "HTTP/1.0 " & vbCrLf & _
+                    "HTTP/1.0 502 Bad Gateway" & vbCrLf & _
                     "Connection: close" & vbCrLf & vbCrLf & _
                     "<html><body>" & exp.Message & "</body></html>")
                     _SendOne(state.workSocket, byteData)
@@ -355,7 +361,7 @@ Public Class Form1
             Else
                 'GET、POST要求ではない場合
                 byteData = System.Text.Encoding.Default.GetBytes( _
-                "HTTP/1.1 " & vbCrLf & _
+                "HTTP/1.1 501 Not Implemented" & vbCrLf & _
                 "Connection: close" & vbCrLf & vbCrLf & _
                 "<html><body>プロキシサーバーが対応していないコマンドです。</body></html>")
                 _SendOne(state.workSocket, byteData)
@@ -364,7 +370,7 @@ Public Class Form1
         Else
             'アプリケーションから返ってきたコードがある場合
             byteData = System.Text.Encoding.Default.GetBytes( _
-            "HTTP/1.1 " & vbCrLf & vbCrLf & _
+            "HTTP/1.1 403 Forbidden" & vbCrLf & vbCrLf & _
             "<html><body>" & returnvalue & "</body></html>")
             _SendOne(state.workSocket, byteData)
         End If

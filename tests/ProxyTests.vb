@@ -75,9 +75,12 @@ Public Class ProxyTests
 
     <Theory>
     <InlineData("http://localhost:1/dir/setup.exe", "この拡張子のファイルはダウンロードすることはできません。")>
+    <InlineData("http://localhost:1/dir/setup.v2.exe?a=1.2", "この拡張子のファイルはダウンロードすることはできません。")>
     <InlineData("http://www.xxx.com/index.html", "このドメインのWebページは閲覧することはできません。")>
+    <InlineData("http://xxx.com/index.html", "このドメインのWebページは閲覧することはできません。")>
+    <InlineData("http://a.www.xxx.com/index.html", "このドメインのWebページは閲覧することはできません。")>
     Public Sub BlockedRequestsGetAMessage(ByVal url As String, ByVal message As String)
-        Assert.Equal("HTTP/1.1 " & vbCrLf & vbCrLf & "<html><body>" & message & "</body></html>", _
+        Assert.Equal("HTTP/1.1 403 Forbidden" & vbCrLf & vbCrLf & "<html><body>" & message & "</body></html>", _
             proxy.Browse("GET " & url & " HTTP/1.0" & vbCrLf & vbCrLf))
     End Sub
 
@@ -92,12 +95,20 @@ Public Class ProxyTests
         Assert.Equal(head & "<body class=""a"">ここに広告を挿入できます<br>新しい文字列と新しい文字列</body></html>", encoder.GetString(got))
     End Sub
 
+    <Fact>
+    Public Sub TheContentLengthFollowsTheRewrittenPage()
+        Dim body As String = "<body>置き換えたい文字列</body>"
+        Dim rewritten As String = "<body>ここに広告を挿入できます<br>新しい文字列</body>"
+        Dim got As Byte() = GetThrough("a.html", Reply("HTTP/1.0 200 OK" & vbCrLf & "Content-Length: " & sjis.GetByteCount(body) & vbCrLf & "Server: t", sjis.GetBytes(body)))
+        Assert.Equal("HTTP/1.0 200 OK" & vbCrLf & "Content-Length: " & sjis.GetByteCount(rewritten) & vbCrLf & "Server: t" & vbCrLf & vbCrLf & rewritten, sjis.GetString(got))
+    End Sub
+
     <Theory>
     <InlineData("禁止文字列1")>
     <InlineData("禁止文字列2")>
     Public Sub PagesWithAForbiddenWordAreCancelled(ByVal word As String)
         Dim got As Byte() = GetThrough("a.html", Reply("HTTP/1.0 200 OK", sjis.GetBytes("<body>" & word & "</body>")))
-        Assert.Equal("不適切な文字列があるため、プロキシサーバーがページの表示をキャンセルしました", Encoding.Default.GetString(got))
+        Assert.Equal("HTTP/1.1 403 Forbidden" & vbCrLf & vbCrLf & "不適切な文字列があるため、プロキシサーバーがページの表示をキャンセルしました", Encoding.Default.GetString(got))
     End Sub
 
     <Fact>
@@ -111,7 +122,7 @@ Public Class ProxyTests
     <InlineData("GET /a.html HTTP/1.0")>
     <InlineData("GET http://localhost:abc/a.html HTTP/1.0")>
     Public Sub UnsupportedRequestsAreRefused(ByVal line As String)
-        Assert.Equal("HTTP/1.1 " & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & _
+        Assert.Equal("HTTP/1.1 501 Not Implemented" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & _
             "<html><body>プロキシサーバーが対応していないコマンドです。</body></html>", _
             proxy.Browse(line & vbCrLf & vbCrLf))
     End Sub
@@ -119,7 +130,7 @@ Public Class ProxyTests
     <Fact>
     Public Sub AnUnknownHostGetsTheErrorPage()
         Dim message As String = Assert.ThrowsAny(Of SocketException)(Function() Dns.GetHostEntry("nosuch.invalid")).Message
-        Assert.Equal("HTTP/1.0 " & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "<html><body>" & message & "</body></html>", _
+        Assert.Equal("HTTP/1.0 502 Bad Gateway" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "<html><body>" & message & "</body></html>", _
             proxy.Browse("GET http://nosuch.invalid/a.html HTTP/1.0" & vbCrLf & vbCrLf))
     End Sub
 
