@@ -113,10 +113,10 @@ Public Class Form1
                 lret = System.Text.Encoding.Default.GetBytes("HTTP/1.1 403 Forbidden" & vbCrLf & vbCrLf & "不適切な文字列があるため、プロキシサーバーがページの表示をキャンセルしました")
             Else
                 ' ここに置き換えたい文字列と新しい文字列
-                Dim newstring2 As String = "置き換えたい文字列"
+                Dim oldstring As String = "置き換えたい文字列"
                 Dim newstring As String = "新しい文字列"
 
-                body = replaceParam(body, newstring2, newstring)
+                body = replaceParam(body, oldstring, newstring)
                 pos = InStr(LCase(body), "<body")
                 If pos > 0 Then
                     pos = InStr(pos, body, ">")
@@ -253,9 +253,9 @@ Public Class Form1
         Dim byteData() As Byte
         'Webブラウザが送信してきたパケット
         Dim callbuffer As String = state.sb.ToString
-        Dim bufferformat As String
+        Dim method As String
 
-        Dim getdomain As String = ""
+        Dim url As String = ""
         Dim Parameter As String = ""
         Dim hostname As String = ""
 
@@ -270,15 +270,15 @@ Public Class Form1
         'コマンドの取り出し
         pos = InStr(callbuffer, " ")
         If pos > 0 Then
-            bufferformat = UCase(Trim(Mid(callbuffer, 1, pos - 1)))
+            method = UCase(Trim(Mid(callbuffer, 1, pos - 1)))
         Else
-            bufferformat = ""
+            method = ""
         End If
 
         'メソッドGET
         'メソッドPOST
         'クライアントからのWebサーバへのリクエスト
-        Select Case bufferformat
+        Select Case method
             Case "GET", "POST"
                 'ドメイン名の取り出し
                 pos = InStr(LCase(callbuffer), "http://")
@@ -289,24 +289,24 @@ Public Class Form1
                     spacePos = InStr(pos, callbuffer, " ")
                 End If
                 If pos = 0 Or slashPos = 0 Or spacePos = 0 Or slashPos > spacePos Then
-                    bufferformat = ""
+                    method = ""
                 Else
                     state.stateclient.send_buffer = _
                         Mid(callbuffer, 1, pos - 1) & _
                         Mid(callbuffer, slashPos)
-                    ' getdomain以降の文字の取り出し
-                    getdomain = Mid(callbuffer, pos, spacePos - pos)
+                    ' URLの取り出し
+                    url = Mid(callbuffer, pos, spacePos - pos)
 
-                    'getdomainをさらに分割
-                    pos = InStr(8, getdomain, "/")
+                    'URLをさらに分割
+                    pos = InStr(8, url, "/")
 
                     'ホスト名の取り出し
-                    hostname = Mid(getdomain, 8, pos - 8)
+                    hostname = Mid(url, 8, pos - 8)
                 End If
             Case "CONNECT"
                 Dim spacePos As Integer = InStr(pos + 1, callbuffer, " ")
                 If spacePos = 0 Then
-                    bufferformat = ""
+                    method = ""
                 Else
                     '文字列を"http"に変更
                     state.stateclient.send_buffer = _
@@ -324,7 +324,7 @@ Public Class Form1
         If pos > 0 Then
             If Not Integer.TryParse(Mid(hostname, pos + 1), port) Then
                 port = 80
-                bufferformat = ""
+                method = ""
             End If
             hostname = Mid(hostname, 1, pos - 1)
         End If
@@ -333,11 +333,11 @@ Public Class Form1
         state.stateclient.sb.Remove(0, state.stateclient.sb.Length)
 
         'アプリケーション関数処理
-        returnvalue = AppProxyRequest(state, getdomain, hostname)
+        returnvalue = AppProxyRequest(state, url, hostname)
         'アプリケーションから返ってきたコード
         If returnvalue = "" Then
             'アプリケーションから返ってきたコードなしの場合
-            If UCase(bufferformat) = "GET" Or UCase(bufferformat) = "POST" Or UCase(bufferformat) = "CONNECT" Then
+            If UCase(method) = "GET" Or UCase(method) = "POST" Or UCase(method) = "CONNECT" Then
                 'GET、POST要求の場合
                 Debug.Write(state.stateclient.send_buffer)
 
@@ -356,7 +356,7 @@ Public Class Form1
                     Return
                 End Try
 
-                _OutputData("---Webブラウザへ応答（" & getdomain & "より返送された内容)---" & vbCrLf)
+                _OutputData("---Webブラウザへ応答（" & url & "より返送された内容)---" & vbCrLf)
 
             Else
                 'GET、POST要求ではない場合
@@ -670,13 +670,13 @@ Public Class Form1
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        Dim iRet As Integer
-        For iRet = ClientAccesses.Count - 1 To 0 Step -1
-            If Date.Now > Time_ClientAccesses(iRet).AddMilliseconds(_TimeOut) Then
+        Dim cnt As Integer
+        For cnt = ClientAccesses.Count - 1 To 0 Step -1
+            If Date.Now > Time_ClientAccesses(cnt).AddMilliseconds(_TimeOut) Then
                 Try
-                    Dim thisSocket As Socket = CType(ClientAccesses(iRet), Socket)
+                    Dim thisSocket As Socket = CType(ClientAccesses(cnt), Socket)
                     If _TimeOutCheckType = "Time" Then
-                        RemoveUser(iRet)
+                        RemoveUser(cnt)
                         thisSocket.Shutdown(System.Net.Sockets.SocketShutdown.Both)
                         thisSocket.Close()
                     Else
