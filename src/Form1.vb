@@ -217,7 +217,7 @@ Public Class Form1
             state.sb.Remove(0, state.sb.Length)
         Else
             ' Httpが分かれていた場合、継続してパケットを小分けで取得していく
-            handle.BeginReceive(state.buffer, 0, 1024, SocketFlags.None, AddressOf CallbackReceive, state)
+            handle.BeginReceive(state.buffer, 0, _buffer_size, SocketFlags.None, AddressOf CallbackReceive, state)
         End If
 
     End Sub
@@ -256,7 +256,6 @@ Public Class Form1
         Dim method As String
 
         Dim url As String = ""
-        Dim Parameter As String = ""
         Dim hostname As String = ""
 
         Dim pos As Integer
@@ -480,7 +479,7 @@ Public Class Form1
             If exp.SocketErrorCode <> SocketError.ConnectionReset Then
                 ' クライアントの接続リストから該当クライアントを取り除く
                 For cnt = 0 To ClientAccesses.Count - 1
-                    If CType(ClientAccesses(cnt), Socket) Is SocketHandler Then
+                    If ClientAccesses(cnt) Is SocketHandler Then
                         RemoveUser(cnt)
                         Exit For
                     End If
@@ -535,7 +534,7 @@ Public Class Form1
         ' クライアントの接続リストから該当クライアントを取り除く
         Dim cnt As Integer
         For cnt = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(cnt), Socket) Is SocketHandler Then
+            If ClientAccesses(cnt) Is SocketHandler Then
                 RemoveUser(cnt)
                 Exit For
             End If
@@ -637,10 +636,9 @@ Public Class Form1
     ''' <remarks>.beginsend のコールバック関数。
     ''' ここではsendが終了したときに呼び出される。</remarks>
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
-        ' 送信したバイト数
-        Dim bytes As Integer
+        ' 送信の終了
         Try
-            bytes = ar.AsyncState.EndSend(ar)
+            ar.AsyncState.EndSend(ar)
         Catch
         End Try
         ' タイムアウト関連
@@ -653,7 +651,7 @@ Public Class Form1
     Private Sub TimeSet(ByVal SocketHandler As Socket)
         Dim cnt As Integer
         For cnt = 0 To ClientAccesses.Count - 1
-            If CType(ClientAccesses(cnt), Socket) Is SocketHandler Then
+            If ClientAccesses(cnt) Is SocketHandler Then
                 Time_ClientAccesses(cnt) = Now
                 Exit For
             End If

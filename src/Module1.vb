@@ -102,9 +102,8 @@ Module Module1
 
     Private Sub CallbackSend(ByVal ar As IAsyncResult)
         ' AsyncState is the socket passed by _Send, called late-bound.
-        Dim bytesSend As Integer
         Try
-            bytesSend = ar.AsyncState.EndSend(ar)
+            ar.AsyncState.EndSend(ar)
         Catch
         End Try
         AppCallbackSend(ar.AsyncState)
