@@ -187,7 +187,7 @@ Public Class Form1
 
 #Region "--------------プロキシサーバー アプリケーション（処理の実装は皆さんにお任せします）--------------"
 
-#Region "アプリケーターのコールバック関数"
+#Region "アプリケーションのコールバック関数"
     ''' <summary>
     ''' クライントの新しい接続が確立されたとき
     ''' </summary>
@@ -225,7 +225,7 @@ Public Class Form1
     ''' <summary>
     ''' 同時にWebサーバーから要求されたhtmlを取得
     ''' </summary>
-    ''' <param name="state">i_state</param>
+    ''' <param name="state">クライアント情報のインスタンス</param>
     ''' <remarks></remarks>
     Public Sub SendToWebbrowser(ByRef state As StateObject)
         Dim handle As Socket = state.workSocket
@@ -551,7 +551,7 @@ Public Class Form1
 
 #End Region
 
-#Region "-------------- サーバー機能のベースコード(_ベースコードYes --------------"
+#Region "-------------- サーバー機能のベースコード --------------"
 
 #Region "クライアント接続待機メソッド"
 
